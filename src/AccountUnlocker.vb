@@ -174,17 +174,19 @@ Friend Class AccountUnlocker
                 Searcher.CacheResults = False
 
                 'Loop through all user objects and add to list
-                For Each Usr As DirectoryServices.SearchResult In Searcher.FindAll
+                Using Results As DirectoryServices.SearchResultCollection = Searcher.FindAll
+                    For Each Usr As DirectoryServices.SearchResult In Results
 
-                    ' Entries whose name cannot be read are skipped without error.
-                    Try
-                        If Usr.Properties.Contains("sAMAccountName") Then
-                            Users.Add(CStr(Usr.Properties("sAMAccountName")(0)))
-                        End If
-                    Catch ex As Exception
-                    End Try
+                        ' Entries whose name cannot be read are skipped without error.
+                        Try
+                            If Usr.Properties.Contains("sAMAccountName") Then
+                                Users.Add(CStr(Usr.Properties("sAMAccountName")(0)))
+                            End If
+                        Catch ex As Exception
+                        End Try
 
-                Next
+                    Next
+                End Using
 
             End Using
         End Using
