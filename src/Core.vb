@@ -67,8 +67,7 @@ Friend Class Core
         End If
 
         'Load Preload usernames OU, use gpo string if it exists, or the last saved local one
-        Dim LoadUsernamesOu As String = Nothing
-        LoadUsernamesOu = SettingsEditor.GpoPreLoadUsernamesOu
+        Dim LoadUsernamesOu As String = SettingsEditor.GpoPreLoadUsernamesOu
         ' An empty policy string counts as unset, so the user's saved value applies.
         If String.IsNullOrEmpty(LoadUsernamesOu) Then
             LoadUsernamesOu = SettingsEditor.PreLoadUsernamesOu
@@ -80,8 +79,7 @@ Friend Class Core
 
         'Get the domain name, if forced by Gpo the use it, otherwise use last
         'saved local setting
-        Dim NewDomainName As String = Nothing
-        NewDomainName = SettingsEditor.GpoDomain
+        Dim NewDomainName As String = SettingsEditor.GpoDomain
         If String.IsNullOrEmpty(NewDomainName) Then
             NewDomainName = SettingsEditor.LastDomainName
         Else
@@ -91,8 +89,7 @@ Friend Class Core
 
         'Get the domain controller, if forced by Gpo then use it, otherwise
         'use last saved local setting
-        Dim NewDomainController As String = Nothing
-        NewDomainController = SettingsEditor.GpoDomainController
+        Dim NewDomainController As String = SettingsEditor.GpoDomainController
         If String.IsNullOrEmpty(NewDomainController) Then
             NewDomainController = SettingsEditor.DomainController
         Else
