@@ -291,7 +291,7 @@ Partial Public Class MainWindow
         End If
 
         'Check that either an expiration date has been selected and that the expire never radio is not set
-        If ChangeExpiryDateChk.IsChecked = True AndAlso ExpireSpecificDateRadio.IsChecked = True AndAlso (ExpireDateBox.SelectedDate Is Nothing OrElse ExpireDateBox.SelectedDate Is Nothing = True) Then
+        If ChangeExpiryDateChk.IsChecked = True AndAlso ExpireSpecificDateRadio.IsChecked = True AndAlso ExpireDateBox.SelectedDate Is Nothing Then
             MessageBox.Show("Please select the date that the account should expire, or choose to set the account to never expire", "Invalid Expiration Options Specified", MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Exit Sub
         End If
